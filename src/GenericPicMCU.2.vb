@@ -22,6 +22,12 @@ Public Class PIC16MCU
   Protected PREINCLoc(3) As Int32
   Protected POSTINCLoc(3) As Int32
   Protected POSTDECLoc(3) As Int32
+  Protected BSRLoc, WREGLoc, TMR0LLoc, TMR0HLoc As Int32
+  Protected TBLPTRLLoc, TBLPTRHLoc, TABLATLoc, PRODLLoc, PRODHLoc As Int32
+
+  'Copies of W, STATUS and BSR for interrupts and fast calls and returns
+  Protected WShadow, STATUSShadow, BSRShadow As Byte
+  Protected Const MAX_STACK_LEVEL As Int32 = 31
 
   Public Sub New(ByVal ChipModel As String, Optional ByVal Info As ChipInfo = Nothing)
     MyBase.New(ChipModel, Info)
@@ -323,6 +329,230 @@ Public Class PIC16MCU
 #End Region
 
 
+  '/// <summary>
+  '/// Runs the instruction at ProgramCounter (a byte address) and then the modules that run on
+  '/// every instruction cycle, once a cycle. The second word of a two-word instruction starts
+  '/// with 1111, so a skip over it lands on a word that runs as NOP.
+  '/// </summary>
+  Protected Overrides Sub Execute()
+    'An interrupt that came while GIE was clear is taken once GIE is set
+    If IntTriggered Then TriggerInterrupt()
+    UpdateTimer0Prescaler()
+
+    Dim Inst As Integer = 0, NextWord As Integer = 0
+    If ProgramCounter \ 2 <= Info.ChipProgMem Then Inst = ProgMem(ProgramCounter \ 2)
+    If ProgramCounter \ 2 < Info.ChipProgMem Then NextWord = ProgMem(ProgramCounter \ 2 + 1)
+    Dim Loc As Integer = GetBankedLoc(Inst And 255, (Inst \ 256) And 1)
+    Dim Literal As Integer = Inst And 255
+    Dim BitMask As Integer = 2 ^ ((Inst \ 512) And 7)
+    Dim Value, Result, Cycles, NextPC, Temp As Integer
+
+    Dim Carry As Integer = -FastGetBit(StatusLoc, StatusC)
+    ProgramCounter = (ProgramCounter + 2) And &H1FFFFF
+    NextPC = ProgramCounter
+    Cycles = 1
+
+    Select Case Inst
+      Case &H5 'PUSH
+        Push(ProgramCounter)
+      Case &H6 'POP
+        Pop()
+      Case &H7 'DAW
+        Result = W
+        If (W And 15) > 9 Or FastGetBit(StatusLoc, StatusDC) Then Result += 6
+        If Result \ 16 > 9 Or Carry = 1 Then Result += &H60
+        SetFlag(StatusC, Result > 255 Or Carry = 1)
+        W = Result And 255
+      Case &H8 To &HF 'TBLRD and TBLWT: *, *+, *- and +*
+        Temp = pDataMem(TBLPTRHLoc).RawValue * 256 + pDataMem(TBLPTRLLoc).RawValue
+        If (Inst And 3) = 3 Then Temp = (Temp + 1) And 65535
+        If Inst < &HC Then
+          pDataMem(TABLATLoc).RawValue = (ProgMem(Temp \ 2) \ (1 + 255 * (Temp And 1))) And 255
+        ElseIf Temp And 1 Then
+          ProgMem(Temp \ 2) = (ProgMem(Temp \ 2) And 255) + pDataMem(TABLATLoc).RawValue * 256
+        Else
+          ProgMem(Temp \ 2) = (ProgMem(Temp \ 2) And &HFF00) + pDataMem(TABLATLoc).RawValue
+        End If
+        If (Inst And 3) = 1 Then Temp = (Temp + 1) And 65535
+        If (Inst And 3) = 2 Then Temp = (Temp + 65535) And 65535
+        pDataMem(TBLPTRHLoc).RawValue = Temp \ 256
+        pDataMem(TBLPTRLLoc).RawValue = Temp And 255
+        Cycles = 2
+      Case &H10, &H11, &H12, &H13 'RETFIE, RETURN
+        ProgramCounter = Pop()
+        If Inst < &H12 Then FastSetBit(IntconLoc, IntconGIE, True)
+        If Inst And 1 Then
+          'Fast: W, STATUS and BSR come back from their shadows
+          W = WShadow
+          pDataMem(StatusLoc).RawValue = STATUSShadow
+          pDataMem(BSRLoc).RawValue = BSRShadow
+        End If
+        Cycles = 2
+      Case &HFF 'RESET
+        Reset()
+      Case &H100 To &H10F 'MOVLB
+        pDataMem(BSRLoc).RawValue = Inst And 15
+      Case &H200 To &H3FF 'MULWF
+        Temp = DataMem(Loc) * W
+        pDataMem(PRODHLoc).RawValue = Temp \ 256
+        pDataMem(PRODLLoc).RawValue = Temp And 255
+      Case &H800 To &HFFF 'Literal operations
+        Select Case Inst \ 256
+          Case 8 'SUBLW
+            W = Add(Literal, W Xor 255, 1)
+          Case 9 'IORLW
+            W = W Or Literal
+            SetZN(W)
+          Case 10 'XORLW
+            W = W Xor Literal
+            SetZN(W)
+          Case 11 'ANDLW
+            W = W And Literal
+            SetZN(W)
+          Case 12 'RETLW
+            W = Literal
+            ProgramCounter = Pop()
+          Case 13 'MULLW
+            Temp = Literal * W
+            pDataMem(PRODHLoc).RawValue = Temp \ 256
+            pDataMem(PRODLLoc).RawValue = Temp And 255
+          Case 14 'MOVLW
+            W = Literal
+          Case 15 'ADDLW
+            W = Add(W, Literal, 0)
+        End Select
+      Case &H400 To &H7FF, &H1000 To &H5FFF
+        'Byte-oriented file register operations, bit 9 picks the destination
+        Value = DataMem(Loc)
+        Select Case Inst \ 1024
+          Case 1 'DECF
+            Result = Add(Value, 255, 0)
+          Case 4 'IORWF
+            Result = Value Or W
+            SetZN(Result)
+          Case 5 'ANDWF
+            Result = Value And W
+            SetZN(Result)
+          Case 6 'XORWF
+            Result = Value Xor W
+            SetZN(Result)
+          Case 7 'COMF
+            Result = Value Xor 255
+            SetZN(Result)
+          Case 8 'ADDWFC
+            Result = Add(Value, W, Carry)
+          Case 9 'ADDWF
+            Result = Add(Value, W, 0)
+          Case 10 'INCF
+            Result = Add(Value, 1, 0)
+          Case 11 'DECFSZ
+            Result = (Value + 255) And 255
+            If Result = 0 Then ProgramCounter += 2
+          Case 12 'RRCF
+            Result = Value \ 2 + Carry * 128
+            SetFlag(StatusC, Value And 1)
+            SetZN(Result)
+          Case 13 'RLCF
+            Result = (Value * 2 + Carry) And 255
+            SetFlag(StatusC, Value > 127)
+            SetZN(Result)
+          Case 14 'SWAPF
+            Result = Value \ 16 + (Value And 15) * 16
+          Case 15 'INCFSZ
+            Result = (Value + 1) And 255
+            If Result = 0 Then ProgramCounter += 2
+          Case 16 'RRNCF
+            Result = Value \ 2 + (Value And 1) * 128
+            SetZN(Result)
+          Case 17 'RLNCF
+            Result = (Value * 2 + Value \ 128) And 255
+            SetZN(Result)
+          Case 18 'INFSNZ
+            Result = (Value + 1) And 255
+            If Result <> 0 Then ProgramCounter += 2
+          Case 19 'DCFSNZ
+            Result = (Value + 255) And 255
+            If Result <> 0 Then ProgramCounter += 2
+          Case 20 'MOVF
+            Result = Value
+            SetZN(Result)
+          Case 21 'SUBFWB
+            Result = Add(W, Value Xor 255, Carry)
+          Case 22 'SUBWFB
+            Result = Add(Value, W Xor 255, Carry)
+          Case 23 'SUBWF
+            Result = Add(Value, W Xor 255, 1)
+        End Select
+        Store(Loc, (Inst \ 512) And 1, Result)
+      Case &H6000 To &H61FF 'CPFSLT
+        If DataMem(Loc) < W Then ProgramCounter += 2
+      Case &H6200 To &H63FF 'CPFSEQ
+        If DataMem(Loc) = W Then ProgramCounter += 2
+      Case &H6400 To &H65FF 'CPFSGT
+        If DataMem(Loc) > W Then ProgramCounter += 2
+      Case &H6600 To &H67FF 'TSTFSZ
+        If DataMem(Loc) = 0 Then ProgramCounter += 2
+      Case &H6800 To &H69FF 'SETF
+        DataMem(Loc) = 255
+      Case &H6A00 To &H6BFF 'CLRF
+        DataMem(Loc) = 0
+        SetFlag(StatusZ, True)
+      Case &H6C00 To &H6DFF 'NEGF
+        DataMem(Loc) = Add(0, DataMem(Loc) Xor 255, 1)
+      Case &H6E00 To &H6FFF 'MOVWF
+        DataMem(Loc) = W
+      Case &H7000 To &H7FFF 'BTG
+        DataMem(Loc) = DataMem(Loc) Xor BitMask
+      Case &H8000 To &H8FFF 'BSF
+        DataMem(Loc) = DataMem(Loc) Or BitMask
+      Case &H9000 To &H9FFF 'BCF
+        DataMem(Loc) = DataMem(Loc) And Not BitMask
+      Case &HA000 To &HAFFF 'BTFSS
+        If (DataMem(Loc) And BitMask) <> 0 Then ProgramCounter += 2
+      Case &HB000 To &HBFFF 'BTFSC
+        If (DataMem(Loc) And BitMask) = 0 Then ProgramCounter += 2
+      Case &HC000 To &HCFFF 'MOVFF, the destination in the second word
+        DataMem(NextWord And &HFFF) = DataMem(Inst And &HFFF)
+        ProgramCounter += 2
+      Case &HD000 To &HDFFF 'BRA, RCALL: 11-bit signed offset in words
+        If Inst >= &HD800 Then Push(ProgramCounter)
+        ProgramCounter += ((Inst And &H7FF) - (Inst And &H400) * 2) * 2
+        Cycles = 2
+      Case &HE000 To &HE7FF 'BZ, BNZ, BC, BNC, BOV, BNOV, BN, BNN
+        Temp = Choose((Inst \ 512) + 1 - &H70, StatusZ, StatusC, StatusOV, StatusN)
+        If FastGetBit(StatusLoc, Temp) Xor ((Inst And &H100) <> 0) Then
+          ProgramCounter += (Literal - (Literal And 128) * 2) * 2
+          Cycles = 2
+        End If
+      Case &HEC00 To &HEDFF, &HEF00 To &HEFFF 'CALL, GOTO: 20-bit word address over two words
+        If Inst < &HEE00 Then
+          Push(ProgramCounter + 2)
+          If Inst And &H100 Then
+            'Fast: W, STATUS and BSR go to their shadows
+            WShadow = W
+            STATUSShadow = pDataMem(StatusLoc).RawValue
+            BSRShadow = pDataMem(BSRLoc).RawValue
+          End If
+        End If
+        ProgramCounter = (Literal + (NextWord And &HFFF) * 256) * 2
+        Cycles = 2
+      Case &HEE00 To &HEE3F 'LFSR
+        Temp = (Inst \ 16) And 3
+        pDataMem(FSRHLoc(Temp)).RawValue = Inst And 15
+        pDataMem(FSRLLoc(Temp)).RawValue = NextWord And 255
+        ProgramCounter += 2
+    End Select
+    'NOP, SLEEP, CLRWDT and the second words of two-word instructions change nothing here
+
+    'Skips that are taken, two-word instructions and writes to PCL take a second cycle
+    If ProgramCounter <> NextPC And Cycles = 1 Then Cycles = 2
+    Do While Cycles > 0
+      instCount += 1
+      RunFastModules()
+      Cycles -= 1
+    Loop
+  End Sub
+
   Friend Overrides Sub TriggerInterrupt()
     ' IntTriggered is cleared again only after the jump to the vector. If GIE is clear, the flag
     ' stays True after this call.
@@ -353,7 +583,7 @@ Public Class PIC16MCU
   '' instructions that can allow post/pre auto increment of FSRs
   '' etc., this also handles that situation.
   '' </summary>
-  Default Public Overrides ReadOnly Property DataMem(ByVal Location As Integer) As Int32
+  Default Public Overrides Property DataMem(ByVal Location As Integer) As Int32
     Get
       Dim i As Integer, Temp0 As Integer, Temp As Integer
 
@@ -403,15 +633,10 @@ Public Class PIC16MCU
           ' POSTDEC works the same way downwards, and an FSR of 0 wraps round to 65535 rather
           ' than going negative.
           Return DataMem(Temp)
-        ElseIf Location = PREINCLoc(i) Then
-          'PREINC - Preincrement, W used as literal
+        ElseIf Location = PLUSWLoc(i) Then
+          'PLUSW - FSR plus the signed W, the FSR left as it is
           Temp0 = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
-          Temp0 += 1
-          If Temp0 > 65535 Then Temp0 = 0
-          pDataMem(FSRHLoc(i)).Value = Temp0 \ 256
-          pDataMem(FSRLLoc(i)).Value = Temp0 And 255
-          Temp = Temp0 + W
-          If Temp > 65535 Then Temp = 0
+          Temp = (Temp0 + W - (W And 128) * 2) And 65535
           Return DataMem(Temp)
         End If
       Next
@@ -428,7 +653,44 @@ Public Class PIC16MCU
       End If
       Return pDataMem(Location).Value
     End Get
+    Set(ByVal Value As Int32)
+      Dim i As Integer, Addr As Integer
+
+      'Writes through INDF<n>, PREINC<n>, POSTINC<n>, POSTDEC<n> and PLUSW<n> go to the
+      'location that FSR<n> gives, moving the FSR as a read does
+      For i = 0 To 2
+        Addr = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
+        If Location = PREINCLoc(i) Then
+          Addr = (Addr + 1) And 65535
+          SetFSR(i, Addr)
+        ElseIf Location = POSTINCLoc(i) Then
+          SetFSR(i, Addr + 1)
+        ElseIf Location = POSTDECLoc(i) Then
+          SetFSR(i, Addr - 1)
+        ElseIf Location = PLUSWLoc(i) Then
+          Addr = (Addr + W - (W And 128) * 2) And 65535
+        ElseIf Location <> INDFLoc(i) Then
+          Continue For
+        End If
+        DataMem(Addr) = Value
+        Exit Property
+      Next
+
+      If Location = PCLLoc Then
+        'A write to PCL jumps, taking the upper byte from PCLATH
+        ProgramCounter = pDataMem(PCLATHLoc).RawValue * 256 + (Value And 255)
+      ElseIf Location = WREGLoc Then
+        W = Value And 255
+      End If
+      pDataMem(Location).Value = Value And 255
+    End Set
   End Property
+
+  Private Sub SetFSR(ByVal FSR As Integer, ByVal Address As Integer)
+    Address = Address And 65535
+    pDataMem(FSRHLoc(FSR)).Value = Address \ 256
+    pDataMem(FSRLLoc(FSR)).Value = Address And 255
+  End Sub
 
 
   '/// <summary>
@@ -449,9 +711,9 @@ Public Class PIC16MCU
         Return LocationIn
       End If
     Else
-      ' In BSR mode the raw BSR value is added to the location, and the sum is masked with
-      ' Info.MaxAddress.
-      Return (pDataMem(BSRLoc).RawValue + LocationIn) And Info.MaxAddress
+      ' In BSR mode the BSR selects the 256-byte bank, and the sum is masked with
+      ' Info.MaxAddress. For example, BSR = 1 and 0x10 give 0x110.
+      Return (pDataMem(BSRLoc).RawValue * 256 + LocationIn) And Info.MaxAddress
     End If
   End Function
 
@@ -473,6 +735,9 @@ End Class
 '/// </summary>
 Public Class PIC14MCU
   Inherits GenericPicMCU
+
+  Protected StatusRP0, StatusRP1, StatusIRP As Int32
+  Protected FSRLoc, INDFLoc, TMR0Loc As Int32
 
   Public Sub New(ByVal ChipModel As String, Optional ByVal Info As ChipInfo = Nothing)
     MyBase.New(ChipModel, Info)
@@ -733,6 +998,127 @@ Public Class PIC14MCU
 #End Region
 
 
+  '/// <summary>
+  '/// Runs the instruction at ProgramCounter (a word address) and then the modules that run on
+  '/// every instruction cycle, once a cycle.
+  '/// </summary>
+  Protected Overrides Sub Execute()
+    'An interrupt that came while GIE was clear is taken once GIE is set
+    If IntTriggered Then TriggerInterrupt()
+    UpdateTimer0Prescaler()
+
+    Dim Inst As Integer = ProgMem(ProgramCounter)
+    Dim Loc As Integer = GetBankedLoc(Inst And &H7F)
+    Dim Literal As Integer = Inst And 255
+    Dim BitMask As Integer = 2 ^ ((Inst \ 128) And 7)
+    Dim Value, Result, Cycles, NextPC As Integer
+
+    Dim Carry As Integer = -FastGetBit(StatusLoc, StatusC)
+    ProgramCounter = (ProgramCounter + 1) And &H1FFF
+    NextPC = ProgramCounter
+    Cycles = 1
+
+    Select Case Inst
+      Case &H8 'RETURN
+        ProgramCounter = Pop()
+      Case &H9 'RETFIE
+        ProgramCounter = Pop()
+        FastSetBit(IntconLoc, IntconGIE, True)
+      Case &H80 To &HFF 'MOVWF
+        DataMem(Loc) = W
+      Case &H100 To &H17F 'CLRW
+        W = 0
+        SetZN(0)
+      Case &H180 To &H1FF 'CLRF
+        DataMem(Loc) = 0
+        SetZN(0)
+      Case &H200 To &HFFF
+        'Byte-oriented file register operations, bit 7 picks the destination
+        Value = DataMem(Loc)
+        Select Case Inst \ 256
+          Case 2 'SUBWF
+            Result = Add(Value, W Xor 255, 1)
+          Case 3 'DECF
+            Result = (Value + 255) And 255
+            SetZN(Result)
+          Case 4 'IORWF
+            Result = Value Or W
+            SetZN(Result)
+          Case 5 'ANDWF
+            Result = Value And W
+            SetZN(Result)
+          Case 6 'XORWF
+            Result = Value Xor W
+            SetZN(Result)
+          Case 7 'ADDWF
+            Result = Add(Value, W, 0)
+          Case 8 'MOVF
+            Result = Value
+            SetZN(Result)
+          Case 9 'COMF
+            Result = Value Xor 255
+            SetZN(Result)
+          Case 10 'INCF
+            Result = (Value + 1) And 255
+            SetZN(Result)
+          Case 11 'DECFSZ
+            Result = (Value + 255) And 255
+            If Result = 0 Then ProgramCounter += 1
+          Case 12 'RRF
+            Result = Value \ 2 + Carry * 128
+            SetFlag(StatusC, Value And 1)
+          Case 13 'RLF
+            Result = (Value * 2 + Carry) And 255
+            SetFlag(StatusC, Value > 127)
+          Case 14 'SWAPF
+            Result = Value \ 16 + (Value And 15) * 16
+          Case 15 'INCFSZ
+            Result = (Value + 1) And 255
+            If Result = 0 Then ProgramCounter += 1
+        End Select
+        Store(Loc, (Inst \ 128) And 1, Result)
+      Case &H1000 To &H13FF 'BCF
+        DataMem(Loc) = DataMem(Loc) And Not BitMask
+      Case &H1400 To &H17FF 'BSF
+        DataMem(Loc) = DataMem(Loc) Or BitMask
+      Case &H1800 To &H1BFF 'BTFSC
+        If (DataMem(Loc) And BitMask) = 0 Then ProgramCounter += 1
+      Case &H1C00 To &H1FFF 'BTFSS
+        If (DataMem(Loc) And BitMask) <> 0 Then ProgramCounter += 1
+      Case &H2000 To &H2FFF 'CALL, GOTO: PCLATH bits 4:3 give the page
+        If Inst < &H2800 Then Push(ProgramCounter)
+        ProgramCounter = (pDataMem(PCLATHLoc).RawValue And &H18) * 256 + (Inst And &H7FF)
+        Cycles = 2
+      Case &H3000 To &H33FF 'MOVLW
+        W = Literal
+      Case &H3400 To &H37FF 'RETLW
+        W = Literal
+        ProgramCounter = Pop()
+      Case &H3800 To &H38FF 'IORLW
+        W = W Or Literal
+        SetZN(W)
+      Case &H3900 To &H39FF 'ANDLW
+        W = W And Literal
+        SetZN(W)
+      Case &H3A00 To &H3AFF 'XORLW
+        W = W Xor Literal
+        SetZN(W)
+      Case &H3C00 To &H3DFF 'SUBLW
+        W = Add(Literal, W Xor 255, 1)
+      Case &H3E00 To &H3FFF 'ADDLW
+        W = Add(W, Literal, 0)
+    End Select
+    'NOP, CLRWDT and SLEEP change nothing here
+
+    'Returns, skips that are taken and writes to PCL take a second cycle
+    If ProgramCounter <> NextPC Then Cycles = 2
+    Do While Cycles > 0
+      instCount += 1
+      RunFastModules()
+      Cycles -= 1
+    Loop
+  End Sub
+
   Friend Overrides Sub TriggerInterrupt()
     IntTriggered = True
 
@@ -756,7 +1142,7 @@ Public Class PIC14MCU
   '' </summary>
   '' <param name="Location">Location in memory to get.</param>
   '' <returns>Byte at that location.</returns>
-  Default Public Overrides ReadOnly Property DataMem(ByVal Location As Integer) As Int32
+  Default Public Overrides Property DataMem(ByVal Location As Integer) As Int32
     Get
       'First, handle indirect register
       If Location = INDFLoc Then
@@ -775,6 +1161,18 @@ Public Class PIC14MCU
       End If
       Return pDataMem(Location).Value
     End Get
+    Set(ByVal Value As Int32)
+      'A write to INDF goes to the location that FSR and IRP give
+      If Location = INDFLoc Then
+        Dim Addr As Integer = pDataMem(FSRLoc).Value
+        If StatusIRP <> -1 AndAlso (pDataMem(StatusLoc).Value And 2 ^ StatusIRP) Then Addr += 256
+        DataMem(Addr) = Value
+        Exit Property
+      End If
+      'A write to PCL jumps, taking the upper bits from PCLATH
+      If Location = PCLLoc Then ProgramCounter = pDataMem(PCLATHLoc).RawValue * 256 + (Value And 255)
+      pDataMem(Location).Value = Value And 255
+    End Set
   End Property
 
   '' <summary>

@@ -20,6 +20,9 @@ Public MustInherit Class GenericPicMCU
     Protected StatusLoc As Integer
     Protected StatusZ As Integer
     Protected StatusC As Integer
+    Protected StatusDC As Integer
+    Protected StatusOV As Integer
+    Protected StatusN As Integer
 
     Protected PCLLoc As Integer
     Protected PCLATHLoc As Integer
@@ -101,6 +104,9 @@ Public MustInherit Class GenericPicMCU
         ' chip information.
         StatusZ = GetSFRBitLoc("Z", "STATUS", 2)
         StatusC = GetSFRBitLoc("C", "STATUS", 0)
+        StatusDC = GetSFRBitLoc("DC", "STATUS", 1)
+        StatusOV = GetSFRBitLoc("OV", "STATUS")
+        StatusN = GetSFRBitLoc("N", "STATUS")
         IntconLoc = Info.GetSFRLoc("INTCON")
         IntconGIE = GetSFRBitLoc("GIE", "INTCON")
         IntconT0IF = GetSFRBitLoc("T0IF", "INTCON")
@@ -203,6 +209,57 @@ Public MustInherit Class GenericPicMCU
                 Stack(i - 1) = Stack(i)
             Next
             Stack(StackLevel) = NewValue
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Sets or clears a STATUS bit. A bit that the chip doesn't have (-1) is left alone.
+    ''' </summary>
+    Protected Sub SetFlag(ByVal BitNo As Integer, ByVal BitState As Boolean)
+        If BitNo <> -1 Then FastSetBit(StatusLoc, BitNo, BitState)
+    End Sub
+
+    ''' <summary>
+    ''' Sets Z, and N where the chip has it, from an 8-bit result.
+    ''' </summary>
+    Protected Sub SetZN(ByVal Result As Integer)
+        SetFlag(StatusZ, Result = 0)
+        SetFlag(StatusN, Result > 127)
+    End Sub
+
+    ''' <summary>
+    ''' Adds two bytes and a carry, setting C, DC, Z, OV and N. A subtraction A - B is
+    ''' Add(A, B Xor 255, 1), which leaves C set when there is no borrow.
+    ''' </summary>
+    Protected Function Add(ByVal A As Integer, ByVal B As Integer, ByVal CarryIn As Integer) As Integer
+        Dim Result As Integer = A + B + CarryIn
+        SetFlag(StatusC, Result > 255)
+        SetFlag(StatusDC, (A And 15) + (B And 15) + CarryIn > 15)
+        SetFlag(StatusOV, ((A Xor Result) And (B Xor Result) And 128) <> 0)
+        Result = Result And 255
+        SetZN(Result)
+        Return Result
+    End Function
+
+    ''' <summary>
+    ''' Puts a result where the destination bit of the instruction says: W or the file register.
+    ''' </summary>
+    Protected Sub Store(ByVal Location As Integer, ByVal Destination As Integer, ByVal Value As Integer)
+        If Destination = USE_W Then
+            W = Value And 255
+        Else
+            DataMem(Location) = Value And 255
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Timer0's prescaler from its control register: 1 with PSA set, else 2 ^ (PS2:PS0 + 1).
+    ''' </summary>
+    Protected Sub UpdateTimer0Prescaler()
+        If FastGetBit(T0CONLoc, T0CONPSA) Then
+            Timer0PSValue = 1
+        Else
+            Timer0PSValue = 2 ^ (1 - FastGetBit(T0CONLoc, T0CONPS0) - 2 * FastGetBit(T0CONLoc, T0CONPS1) - 4 * FastGetBit(T0CONLoc, T0CONPS2))
         End If
     End Sub
 
