@@ -11,6 +11,8 @@ Public Class Robot
     Private Connections As New ArrayList
 
     Public Name As String
+    ' The robot file that Load read, as it was given
+    Public FileName As String
     Private DefaultMCUName As String, DefaultMCU As GenericMCU
     Public LocX As Single, LocY As Single
     Private pLocAngle As Single
@@ -260,6 +262,7 @@ Public Class Robot
     ''' only after the whole file is read, so they may name parts declared later.
     ''' </summary>
     Public Sub Load(ByVal FileName As String)
+        Me.FileName = FileName
         Dim objStreamReader As New IO.StreamReader(AddFullPath(FileName, MainForm.InstallDir))
         Dim line As String
         Dim LastHeading As String

@@ -126,6 +126,25 @@ Public Class Scenario
         RaiseEvent ScenarioChanged()
     End Sub
 
+    ''' <summary>
+    ''' Writes a file that Load reads back. The world goes into a world file of the same name
+    ''' beside it, so that a world changed in the World Editor is kept too.
+    ''' </summary>
     Public Sub Save(ByVal FileName As String)
+        Dim WorldFile As String = IO.Path.ChangeExtension(IO.Path.GetFullPath(FileName), ".world")
+        pWorld.Save(WorldFile)
+
+        Dim objStreamWriter As New IO.StreamWriter(FileName)
+        objStreamWriter.WriteLine("[scenario]")
+        objStreamWriter.WriteLine("world = " & WorldFile)
+        For Each ThisRobot As Robot In Robots
+            objStreamWriter.WriteLine()
+            objStreamWriter.WriteLine("[robot]")
+            objStreamWriter.WriteLine("robot = " & ThisRobot.FileName)
+            objStreamWriter.WriteLine("x = " & ThisRobot.LocX)
+            objStreamWriter.WriteLine("y = " & ThisRobot.LocY)
+            objStreamWriter.WriteLine("angle = " & ThisRobot.LocAngle)
+        Next
+        objStreamWriter.Close()
     End Sub
 End Class
