@@ -17,3 +17,49 @@ Friend Module TestChips
         Return Chip.pDataMem(Address).RawValue
     End Function
 End Module
+
+''' <summary>
+''' An I2C master on two wires with pull-ups, polling the chip between each change of a line.
+''' </summary>
+Friend Class I2CMaster
+    Private SDA As New ConnectionPoint, SCL As New ConnectionPoint
+    Private Chip As GenericPicMCU
+
+    Public Sub New(ByVal SDAPin As ConnectionPoint, ByVal SCLPin As ConnectionPoint, ByVal Chip As GenericPicMCU)
+        Me.Chip = Chip
+        For Each Pair As ConnectionPoint() In {New ConnectionPoint() {SDAPin, SDA}, New ConnectionPoint() {SCLPin, SCL}}
+            Dim Wire As New Connection
+            Wire.PullUp = 10000
+            Wire.AddPoint(Pair(0))
+            Wire.AddPoint(Pair(1))
+        Next
+        Chip.Operate(50)
+    End Sub
+
+    Private Sub SetLine(ByVal Line As ConnectionPoint, ByVal High As Boolean)
+        Line.PullDown = If(High, 0, 100)
+        Chip.Operate(50)
+    End Sub
+
+    Public Sub Start()
+        SetLine(SDA, False)
+        SetLine(SCL, False)
+    End Sub
+
+    ''' <summary>
+    ''' Clocks out eight bits and a ninth clock, and says whether the slave pulled SDA low for it.
+    ''' </summary>
+    Public Function SendByte(ByVal Value As Integer) As Boolean
+        Dim i As Integer
+        For i = 7 To 0 Step -1
+            SetLine(SDA, (Value >> i) And 1)
+            SetLine(SCL, True)
+            SetLine(SCL, False)
+        Next
+        SetLine(SDA, True)
+        Dim Acknowledged As Boolean = SDA.GetVoltage() < 1
+        SetLine(SCL, True)
+        SetLine(SCL, False)
+        Return Acknowledged
+    End Function
+End Class

@@ -19,10 +19,10 @@
         movf    INDF, w         ; 0x11 from 0xA0
         movwf   0x20
         bsf     STATUS, IRP
-        movlw   0x20
+        movlw   0x21
         movwf   FSR
         movlw   0x55
-        movwf   INDF            ; 0x120 = 0x55
+        movwf   INDF            ; 0x121 = 0x55
         movf    0x70, w
         movwf   0x21            ; 0x44
         goto    $
