@@ -1,21 +1,21 @@
 Partial Class MainForm
 
-    Private mainMenu As System.Windows.Forms.MenuStrip
-    Private fileMenu As System.Windows.Forms.ToolStripMenuItem
-    Private openScenarioItem As System.Windows.Forms.ToolStripMenuItem
-    Private saveScenarioItem As System.Windows.Forms.ToolStripMenuItem
-    Private loadProgramItem As System.Windows.Forms.ToolStripMenuItem
-    Private editWorldItem As System.Windows.Forms.ToolStripMenuItem
-    Private exitItem As System.Windows.Forms.ToolStripMenuItem
-    Private simulationMenu As System.Windows.Forms.ToolStripMenuItem
-    Private runItem As System.Windows.Forms.ToolStripMenuItem
-    Private stopItem As System.Windows.Forms.ToolStripMenuItem
-    Private resetItem As System.Windows.Forms.ToolStripMenuItem
-    Private worldView As System.Windows.Forms.PictureBox
-    Private simTimer As System.Windows.Forms.Timer
-    Private scenarioChooser As System.Windows.Forms.OpenFileDialog
-    Private scenarioSaver As System.Windows.Forms.SaveFileDialog
-    Private programChooser As System.Windows.Forms.OpenFileDialog
+    Friend mainMenu As System.Windows.Forms.MenuStrip
+    Friend fileMenu As System.Windows.Forms.ToolStripMenuItem
+    Friend openScenarioItem As System.Windows.Forms.ToolStripMenuItem
+    Friend saveScenarioItem As System.Windows.Forms.ToolStripMenuItem
+    Friend loadProgramItem As System.Windows.Forms.ToolStripMenuItem
+    Friend editWorldItem As System.Windows.Forms.ToolStripMenuItem
+    Friend exitItem As System.Windows.Forms.ToolStripMenuItem
+    Friend simulationMenu As System.Windows.Forms.ToolStripMenuItem
+    Friend runItem As System.Windows.Forms.ToolStripMenuItem
+    Friend stopItem As System.Windows.Forms.ToolStripMenuItem
+    Friend resetItem As System.Windows.Forms.ToolStripMenuItem
+    Friend worldView As System.Windows.Forms.PictureBox
+    Friend simTimer As System.Windows.Forms.Timer
+    Friend scenarioChooser As System.Windows.Forms.OpenFileDialog
+    Friend scenarioSaver As System.Windows.Forms.SaveFileDialog
+    Friend programChooser As System.Windows.Forms.OpenFileDialog
 
     'NOTE: The following procedure is required by the Windows Form Designer
     'It can be modified using the Windows Form Designer.

@@ -113,7 +113,7 @@ Partial Public Class MainForm
     ''' Turns a point of the view into the robot's own coordinates, from its top-left corner and
     ''' turned with it, and clicks the first robot that the point falls on.
     ''' </summary>
-    Private Sub ClickRobot(ByVal ViewX As Single, ByVal ViewY As Single, ByVal ClickType As RobotClickType)
+    Friend Sub ClickRobot(ByVal ViewX As Single, ByVal ViewY As Single, ByVal ClickType As RobotClickType)
         Dim DX, DY, RobotX, RobotY, Angle As Single
         For Each OneRobot As Robot In pScenario.Robots
             DX = ViewX / ViewScale() - OneRobot.LocX
