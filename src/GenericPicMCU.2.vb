@@ -183,7 +183,7 @@ Public Class PIC16MCU
   '/// <summary>
   '/// Advances the modules that run on every instruction cycle (Timer0).
   '/// </summary>
-  Protected Sub RunFastModules()
+  Protected Overrides Sub RunFastModules()
     Dim RAMSetting As Integer, TMR0Value As Integer
 
     'Get the T0CON register
@@ -401,14 +401,11 @@ Public Class PIC16MCU
           Case 8 'SUBLW
             W = Add(Literal, W Xor 255, 1)
           Case 9 'IORLW
-            W = W Or Literal
-            SetZN(W)
+            W = SetZN(W Or Literal)
           Case 10 'XORLW
-            W = W Xor Literal
-            SetZN(W)
+            W = SetZN(W Xor Literal)
           Case 11 'ANDLW
-            W = W And Literal
-            SetZN(W)
+            W = SetZN(W And Literal)
           Case 12 'RETLW
             W = Literal
             ProgramCounter = Pop()
@@ -428,17 +425,13 @@ Public Class PIC16MCU
           Case 1 'DECF
             Result = Add(Value, 255, 0)
           Case 4 'IORWF
-            Result = Value Or W
-            SetZN(Result)
+            Result = SetZN(Value Or W)
           Case 5 'ANDWF
-            Result = Value And W
-            SetZN(Result)
+            Result = SetZN(Value And W)
           Case 6 'XORWF
-            Result = Value Xor W
-            SetZN(Result)
+            Result = SetZN(Value Xor W)
           Case 7 'COMF
-            Result = Value Xor 255
-            SetZN(Result)
+            Result = SetZN(Value Xor 255)
           Case 8 'ADDWFC
             Result = Add(Value, W, Carry)
           Case 9 'ADDWF
@@ -462,11 +455,9 @@ Public Class PIC16MCU
             Result = (Value + 1) And 255
             If Result = 0 Then ProgramCounter += 2
           Case 16 'RRNCF
-            Result = Value \ 2 + (Value And 1) * 128
-            SetZN(Result)
+            Result = SetZN(Value \ 2 + (Value And 1) * 128)
           Case 17 'RLNCF
-            Result = (Value * 2 + Value \ 128) And 255
-            SetZN(Result)
+            Result = SetZN((Value * 2 + Value \ 128) And 255)
           Case 18 'INFSNZ
             Result = (Value + 1) And 255
             If Result <> 0 Then ProgramCounter += 2
@@ -474,8 +465,7 @@ Public Class PIC16MCU
             Result = (Value + 255) And 255
             If Result <> 0 Then ProgramCounter += 2
           Case 20 'MOVF
-            Result = Value
-            SetZN(Result)
+            Result = SetZN(Value)
           Case 21 'SUBFWB
             Result = Add(W, Value Xor 255, Carry)
           Case 22 'SUBWFB
@@ -546,11 +536,7 @@ Public Class PIC16MCU
 
     'Skips that are taken, two-word instructions and writes to PCL take a second cycle
     If ProgramCounter <> NextPC And Cycles = 1 Then Cycles = 2
-    Do While Cycles > 0
-      instCount += 1
-      RunFastModules()
-      Cycles -= 1
-    Loop
+    RunCycles(Cycles)
   End Sub
 
   Friend Overrides Sub TriggerInterrupt()
@@ -867,7 +853,7 @@ Public Class PIC14MCU
   '/// <summary>
   '/// Advances the modules that run on every instruction cycle (Timer0).
   '/// </summary>
-  Protected Sub RunFastModules()
+  Protected Overrides Sub RunFastModules()
     Dim RAMSetting As Integer
 
     'Get the T0CON register
@@ -1039,28 +1025,21 @@ Public Class PIC14MCU
           Case 2 'SUBWF
             Result = Add(Value, W Xor 255, 1)
           Case 3 'DECF
-            Result = (Value + 255) And 255
-            SetZN(Result)
+            Result = SetZN((Value + 255) And 255)
           Case 4 'IORWF
-            Result = Value Or W
-            SetZN(Result)
+            Result = SetZN(Value Or W)
           Case 5 'ANDWF
-            Result = Value And W
-            SetZN(Result)
+            Result = SetZN(Value And W)
           Case 6 'XORWF
-            Result = Value Xor W
-            SetZN(Result)
+            Result = SetZN(Value Xor W)
           Case 7 'ADDWF
             Result = Add(Value, W, 0)
           Case 8 'MOVF
-            Result = Value
-            SetZN(Result)
+            Result = SetZN(Value)
           Case 9 'COMF
-            Result = Value Xor 255
-            SetZN(Result)
+            Result = SetZN(Value Xor 255)
           Case 10 'INCF
-            Result = (Value + 1) And 255
-            SetZN(Result)
+            Result = SetZN((Value + 1) And 255)
           Case 11 'DECFSZ
             Result = (Value + 255) And 255
             If Result = 0 Then ProgramCounter += 1
@@ -1095,14 +1074,11 @@ Public Class PIC14MCU
         W = Literal
         ProgramCounter = Pop()
       Case &H3800 To &H38FF 'IORLW
-        W = W Or Literal
-        SetZN(W)
+        W = SetZN(W Or Literal)
       Case &H3900 To &H39FF 'ANDLW
-        W = W And Literal
-        SetZN(W)
+        W = SetZN(W And Literal)
       Case &H3A00 To &H3AFF 'XORLW
-        W = W Xor Literal
-        SetZN(W)
+        W = SetZN(W Xor Literal)
       Case &H3C00 To &H3DFF 'SUBLW
         W = Add(Literal, W Xor 255, 1)
       Case &H3E00 To &H3FFF 'ADDLW
@@ -1112,11 +1088,7 @@ Public Class PIC14MCU
 
     'Returns, skips that are taken and writes to PCL take a second cycle
     If ProgramCounter <> NextPC Then Cycles = 2
-    Do While Cycles > 0
-      instCount += 1
-      RunFastModules()
-      Cycles -= 1
-    Loop
+    RunCycles(Cycles)
   End Sub
 
   Friend Overrides Sub TriggerInterrupt()

@@ -70,6 +70,7 @@ Public MustInherit Class GenericPicMCU
     Friend MustOverride Sub TriggerInterrupt()
     Public MustOverride Property DataMem(ByVal Location As Integer) As Integer
     Protected MustOverride Sub Push(ByVal NewValue As Integer)
+    Protected MustOverride Sub RunFastModules()
 
     Public Sub New(ByVal ChipModel As String, Optional ByVal Info As ChipInfo = Nothing)
         MyBase.New()
@@ -174,6 +175,17 @@ Public MustInherit Class GenericPicMCU
         If Not SSP Is Nothing Then SSP.Reset()
     End Sub
 
+    ''' <summary>
+    ''' Counts an instruction's cycles, running the modules that run on every cycle once a cycle.
+    ''' </summary>
+    Protected Sub RunCycles(ByVal Cycles As Integer)
+        Do While Cycles > 0
+            instCount += 1
+            RunFastModules()
+            Cycles -= 1
+        Loop
+    End Sub
+
     Protected Sub RunSlowModules()
         If ChipHasSSP And Not (SSP Is Nothing) Then SSP.Operate()
     End Sub
@@ -220,12 +232,13 @@ Public MustInherit Class GenericPicMCU
     End Sub
 
     ''' <summary>
-    ''' Sets Z, and N where the chip has it, from an 8-bit result.
+    ''' Sets Z, and N where the chip has it, from an 8-bit result, and returns the result.
     ''' </summary>
-    Protected Sub SetZN(ByVal Result As Integer)
+    Protected Function SetZN(ByVal Result As Integer) As Integer
         SetFlag(StatusZ, Result = 0)
         SetFlag(StatusN, Result > 127)
-    End Sub
+        Return Result
+    End Function
 
     ''' <summary>
     ''' Adds two bytes and a carry, setting C, DC, Z, OV and N. A subtraction A - B is
