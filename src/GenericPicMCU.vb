@@ -249,9 +249,7 @@ Public MustInherit Class GenericPicMCU
         SetFlag(StatusC, Result > 255)
         SetFlag(StatusDC, (A And 15) + (B And 15) + CarryIn > 15)
         SetFlag(StatusOV, ((A Xor Result) And (B Xor Result) And 128) <> 0)
-        Result = Result And 255
-        SetZN(Result)
-        Return Result
+        Return SetZN(Result And 255)
     End Function
 
     ''' <summary>
