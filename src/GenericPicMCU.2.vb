@@ -645,21 +645,22 @@ Public Class PIC16MCU
       'Writes through INDF<n>, PREINC<n>, POSTINC<n>, POSTDEC<n> and PLUSW<n> go to the
       'location that FSR<n> gives, moving the FSR as a read does
       For i = 0 To 2
-        Addr = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
-        If Location = PREINCLoc(i) Then
-          Addr = (Addr + 1) And 65535
-          SetFSR(i, Addr)
-        ElseIf Location = POSTINCLoc(i) Then
-          SetFSR(i, Addr + 1)
-        ElseIf Location = POSTDECLoc(i) Then
-          SetFSR(i, Addr - 1)
-        ElseIf Location = PLUSWLoc(i) Then
-          Addr = (Addr + W - (W And 128) * 2) And 65535
-        ElseIf Location <> INDFLoc(i) Then
-          Continue For
+        If Location = INDFLoc(i) Or Location = PREINCLoc(i) Or Location = POSTINCLoc(i) _
+        Or Location = POSTDECLoc(i) Or Location = PLUSWLoc(i) Then
+          Addr = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
+          If Location = PREINCLoc(i) Then
+            Addr = (Addr + 1) And 65535
+            SetFSR(i, Addr)
+          ElseIf Location = POSTINCLoc(i) Then
+            SetFSR(i, Addr + 1)
+          ElseIf Location = POSTDECLoc(i) Then
+            SetFSR(i, Addr - 1)
+          ElseIf Location = PLUSWLoc(i) Then
+            Addr = (Addr + W - (W And 128) * 2) And 65535
+          End If
+          DataMem(Addr) = Value
+          Exit Property
         End If
-        DataMem(Addr) = Value
-        Exit Property
       Next
 
       If Location = PCLLoc Then

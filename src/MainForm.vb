@@ -61,9 +61,8 @@ Partial Public Class MainForm
         ' The background is loaded again, since the world or its picture may have changed.
         WorldImage = Nothing
         Dim Background As String = pScenario.World.Background
-        If Not Background Is Nothing AndAlso IO.File.Exists(AddFullPath(Background, InstallDir)) Then
-            WorldImage = Image.FromFile(AddFullPath(Background, InstallDir))
-        End If
+        If Not Background Is Nothing Then Background = AddFullPath(Background, InstallDir)
+        If Not Background Is Nothing AndAlso IO.File.Exists(Background) Then WorldImage = Image.FromFile(Background)
         worldView.Invalidate()
     End Sub
 
@@ -82,7 +81,8 @@ Partial Public Class MainForm
 
     Private Sub WorldViewPaint(ByVal sender As Object, ByVal e As PaintEventArgs)
         Dim g As Graphics = e.Graphics
-        g.ScaleTransform(ViewScale(), ViewScale())
+        Dim Scale As Single = ViewScale()
+        g.ScaleTransform(Scale, Scale)
         If Not WorldImage Is Nothing Then
             g.DrawImage(WorldImage, 0, 0, pScenario.World.Width, pScenario.World.Height)
         End If
@@ -115,9 +115,10 @@ Partial Public Class MainForm
     ''' </summary>
     Friend Sub ClickRobot(ByVal ViewX As Single, ByVal ViewY As Single, ByVal ClickType As RobotClickType)
         Dim DX, DY, RobotX, RobotY, Angle As Single
+        Dim Scale As Single = ViewScale()
         For Each OneRobot As Robot In pScenario.Robots
-            DX = ViewX / ViewScale() - OneRobot.LocX
-            DY = ViewY / ViewScale() - OneRobot.LocY
+            DX = ViewX / Scale - OneRobot.LocX
+            DY = ViewY / Scale - OneRobot.LocY
             Angle = OneRobot.LocAngle / 180 * Math.PI
             RobotX = DX * Math.Cos(Angle) + DY * Math.Sin(Angle) + OneRobot.Width / 2
             RobotY = -DX * Math.Sin(Angle) + DY * Math.Cos(Angle) + OneRobot.Height / 2

@@ -3,10 +3,6 @@
 ''' driving a wire and the MSSP module as an I2C slave.
 ''' </summary>
 Public Class EighteenTests
-    Private Function Regs(ByVal Chip As GenericPicMCU, ByVal Count As Integer) As Integer()
-        Return Enumerable.Range(&H20, Count).Select(Function(a) Reg(Chip, a)).ToArray()
-    End Function
-
     <Fact>
     Public Sub ArithmeticSetsCarryDigitCarryZeroOverflowAndNegative()
         Dim Chip As GenericPicMCU = RunChip("18F4550", "arith16.hex", 100)

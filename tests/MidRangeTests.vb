@@ -6,22 +6,19 @@ Public Class MidRangeTests
     <Fact>
     Public Sub ArithmeticAndLogicSetTheirFlags()
         Dim Chip As GenericPicMCU = RunChip("16F877A", "arith14.hex", 200)
-        Assert.Equal(New Integer() {0, 7, &HF0, 2, 2, 1, &HFF, &H2F, &HFF, 1, &H2F}, _
-                     Enumerable.Range(&H20, 11).Select(Function(a) Reg(Chip, a)).ToArray())
+        Assert.Equal(New Integer() {0, 7, &HF0, 2, 2, 1, &HFF, &H2F, &HFF, 1, &H2F}, Regs(Chip, 11))
     End Sub
 
     <Fact>
     Public Sub RotatesGoThroughCarryAndSwapsTurnNibbles()
         Dim Chip As GenericPicMCU = RunChip("16F877A", "rotate14.hex", 100)
-        Assert.Equal(New Integer() {5, &H80, &HC0, 1, &H5A}, _
-                     Enumerable.Range(&H20, 5).Select(Function(a) Reg(Chip, a)).ToArray())
+        Assert.Equal(New Integer() {5, &H80, &HC0, 1, &H5A}, Regs(Chip, 5))
     End Sub
 
     <Fact>
     Public Sub BitOperationsAndSkips()
         Dim Chip As GenericPicMCU = RunChip("16F877A", "bits14.hex", 100)
-        Assert.Equal(New Integer() {1, 4, 0, 3, 0, 0}, _
-                     Enumerable.Range(&H20, 6).Select(Function(a) Reg(Chip, a)).ToArray())
+        Assert.Equal(New Integer() {1, 4, 0, 3, 0, 0}, Regs(Chip, 6))
     End Sub
 
     <Fact>

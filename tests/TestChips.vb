@@ -16,6 +16,13 @@ Friend Module TestChips
     Friend Function Reg(ByVal Chip As GenericPicMCU, ByVal Address As Integer) As Integer
         Return Chip.pDataMem(Address).RawValue
     End Function
+
+    ''' <summary>
+    ''' The registers from 0x20 on, where the test programs leave their results.
+    ''' </summary>
+    Friend Function Regs(ByVal Chip As GenericPicMCU, ByVal Count As Integer) As Integer()
+        Return Enumerable.Range(&H20, Count).Select(Function(a) Reg(Chip, a)).ToArray()
+    End Function
 End Module
 
 ''' <summary>
