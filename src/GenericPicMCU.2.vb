@@ -419,7 +419,9 @@ Public Class PIC16MCU
             W = Add(W, Literal, 0)
         End Select
       Case &H400 To &H7FF, &H1000 To &H5FFF
-        'Byte-oriented file register operations, bit 9 picks the destination
+        'Byte-oriented file register operations, bit 9 picks the destination. With the
+        'destination F, the read and the write go to one address and move the FSR once.
+        If Inst And &H200 Then Loc = IndirectLoc(Loc)
         Value = DataMem(Loc)
         Select Case Inst \ 1024
           Case 1 'DECF
@@ -488,14 +490,18 @@ Public Class PIC16MCU
         DataMem(Loc) = 0
         SetFlag(StatusZ, True)
       Case &H6C00 To &H6DFF 'NEGF
+        Loc = IndirectLoc(Loc)
         DataMem(Loc) = Add(0, DataMem(Loc) Xor 255, 1)
       Case &H6E00 To &H6FFF 'MOVWF
         DataMem(Loc) = W
       Case &H7000 To &H7FFF 'BTG
+        Loc = IndirectLoc(Loc)
         DataMem(Loc) = DataMem(Loc) Xor BitMask
       Case &H8000 To &H8FFF 'BSF
+        Loc = IndirectLoc(Loc)
         DataMem(Loc) = DataMem(Loc) Or BitMask
       Case &H9000 To &H9FFF 'BCF
+        Loc = IndirectLoc(Loc)
         DataMem(Loc) = DataMem(Loc) And Not BitMask
       Case &HA000 To &HAFFF 'BTFSS
         If (DataMem(Loc) And BitMask) <> 0 Then ProgramCounter += 2
@@ -640,28 +646,13 @@ Public Class PIC16MCU
       Return pDataMem(Location).Value
     End Get
     Set(ByVal Value As Int32)
-      Dim i As Integer, Addr As Integer
-
       'Writes through INDF<n>, PREINC<n>, POSTINC<n>, POSTDEC<n> and PLUSW<n> go to the
       'location that FSR<n> gives, moving the FSR as a read does
-      For i = 0 To 2
-        If Location = INDFLoc(i) Or Location = PREINCLoc(i) Or Location = POSTINCLoc(i) _
-        Or Location = POSTDECLoc(i) Or Location = PLUSWLoc(i) Then
-          Addr = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
-          If Location = PREINCLoc(i) Then
-            Addr = (Addr + 1) And 65535
-            SetFSR(i, Addr)
-          ElseIf Location = POSTINCLoc(i) Then
-            SetFSR(i, Addr + 1)
-          ElseIf Location = POSTDECLoc(i) Then
-            SetFSR(i, Addr - 1)
-          ElseIf Location = PLUSWLoc(i) Then
-            Addr = (Addr + W - (W And 128) * 2) And 65535
-          End If
-          DataMem(Addr) = Value
-          Exit Property
-        End If
-      Next
+      Dim Addr As Integer = IndirectLoc(Location)
+      If Addr <> Location Then
+        DataMem(Addr) = Value
+        Exit Property
+      End If
 
       If Location = PCLLoc Then
         'A write to PCL jumps, taking the upper byte from PCLATH
@@ -672,6 +663,32 @@ Public Class PIC16MCU
       pDataMem(Location).Value = Value And 255
     End Set
   End Property
+
+  '/// <summary>
+  '/// Gives the location that INDF<n>, PREINC<n>, POSTINC<n>, POSTDEC<n> or PLUSW<n> stands for,
+  '/// moving the FSR once; any other location comes back as it is.
+  '/// </summary>
+  Private Function IndirectLoc(ByVal Location As Integer) As Integer
+    Dim i As Integer, Addr As Integer
+    For i = 0 To 2
+      If Location = INDFLoc(i) Or Location = PREINCLoc(i) Or Location = POSTINCLoc(i) _
+      Or Location = POSTDECLoc(i) Or Location = PLUSWLoc(i) Then
+        Addr = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
+        If Location = PREINCLoc(i) Then
+          Addr = (Addr + 1) And 65535
+          SetFSR(i, Addr)
+        ElseIf Location = POSTINCLoc(i) Then
+          SetFSR(i, Addr + 1)
+        ElseIf Location = POSTDECLoc(i) Then
+          SetFSR(i, Addr - 1)
+        ElseIf Location = PLUSWLoc(i) Then
+          Addr = (Addr + W - (W And 128) * 2) And 65535
+        End If
+        Return Addr
+      End If
+    Next
+    Return Location
+  End Function
 
   Private Sub SetFSR(ByVal FSR As Integer, ByVal Address As Integer)
     Address = Address And 65535

@@ -29,6 +29,10 @@ Public Class EighteenTests
         Assert.Equal(New Integer() {&H11, &H22, &H33}, {Reg(Chip, &H120), Reg(Chip, &H121), Reg(Chip, &H122)})
         Assert.Equal(New Integer() {&H11, &H22, &H33, &H22, 1}, Regs(Chip, 5))
         Assert.Equal(&H21, Reg(Chip, &HFE9))
+        ' INCF through POSTINC1 and BSF through POSTDEC2 write back to the address they read and
+        ' move the FSR once.
+        Assert.Equal(New Integer() {&H56, &H66, 0, 1}, Enumerable.Range(&H105, 4).Select(Function(a) Reg(Chip, a)).ToArray())
+        Assert.Equal(New Integer() {6, 7}, {Reg(Chip, &HFE1), Reg(Chip, &HFD9)})
     End Sub
 
     <Fact>

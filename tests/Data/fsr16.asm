@@ -1,4 +1,5 @@
-; LFSR with INDF, POSTINC, PREINC, POSTDEC and PLUSW, and MOVFF.
+; LFSR with INDF, POSTINC, PREINC, POSTDEC and PLUSW, MOVFF, and INCF and BSF that read and
+; write through POSTINC and POSTDEC.
         list    p=18f4550
         #include <p18f4550.inc>
         org     0
@@ -20,5 +21,13 @@
         movlw   0x01
         movwf   PLUSW2, A       ; 0x081 = 0x01
         movff   0x081, 0x24     ; 0x01
+        lfsr    1, 0x105
+        movlw   0x55
+        movwf   POSTINC1, A     ; 0x105 = 0x55, FSR1 = 0x106
+        movlw   0x66
+        movwf   POSTDEC1, A     ; 0x106 = 0x66, FSR1 = 0x105
+        incf    POSTINC1, F, A  ; 0x105 = 0x56, FSR1 = 0x106
+        lfsr    2, 0x108
+        bsf     POSTDEC2, 0, A  ; 0x108 = 0x01, FSR2 = 0x107
         goto    $
         end
