@@ -104,7 +104,7 @@ Partial Class MainForm
         Me.Controls.Add(Me.mainMenu)
         Me.MainMenuStrip = Me.mainMenu
         Me.Name = "MainForm"
-        Me.Text = "Great Cow Simulator"
+        Me.Text = "Robot Simulator"
         Me.mainMenu.ResumeLayout(False)
         Me.mainMenu.PerformLayout()
         CType(Me.worldView, System.ComponentModel.ISupportInitialize).EndInit()
