@@ -50,8 +50,8 @@ Public Class DrivePeripheral
         Dim RoR As Integer = RR.GetVoltage()
         Dim OldLeft As Single = LeftSpeed
         Dim OldRight As Single = RightSpeed
-        ' Acceleration fades as speed nears MaxSpeed: with Accel 100, MaxSpeed 200 and speed 100,
-        ' it is 50 per 1000 time units.
+        ' Acceleration fades as speed nears MaxSpeed in the driven direction: with Accel 100,
+        ' MaxSpeed 200 and speed 100, it is 50 per 1000 time units forward. Reverse mirrors it.
         Dim LDir As Single = (1 - LeftSpeed / MaxSpeed) * Accel
         Dim RDir As Single = (1 - RightSpeed / MaxSpeed) * Accel
         ' Both inputs at 4 or more, or both below, count as neither direction, so the wheel
@@ -63,7 +63,7 @@ Public Class DrivePeripheral
             End If
         ElseIf LoF < 4 And LoR >= 4 Then
             If LeftSpeed > -MaxSpeed Then
-                LeftSpeed -= LDir * (TimeDiff / 1000)
+                LeftSpeed -= (1 + LeftSpeed / MaxSpeed) * Accel * (TimeDiff / 1000)
                 If LeftSpeed < -MaxSpeed Then LeftSpeed = -MaxSpeed
             End If
         Else
@@ -82,7 +82,7 @@ Public Class DrivePeripheral
             End If
         ElseIf RoF < 4 And RoR >= 4 Then
             If RightSpeed > -MaxSpeed Then
-                RightSpeed -= RDir * (TimeDiff / 1000)
+                RightSpeed -= (1 + RightSpeed / MaxSpeed) * Accel * (TimeDiff / 1000)
                 If RightSpeed < -MaxSpeed Then RightSpeed = -MaxSpeed
             End If
         Else

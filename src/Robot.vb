@@ -124,6 +124,8 @@ Public Class Robot
         Set(ByVal Value As String)
             pTexture = Value
             pTextureImage = Image.FromFile(AddFullPath(pTexture, MainForm.InstallDir & "/Robots/"))
+            ' The painted image of the old texture is drawn again from the new one.
+            lastOutputImage = Nothing
             RaiseEvent RobotChanged()
         End Set
     End Property
@@ -428,7 +430,8 @@ PartFound:
             Next
         End If
 
-        pTextureImage = Image.FromFile(AddFullPath(pTexture, MainForm.InstallDir))
+        ' A robot file without a texture leaves the robot with no image.
+        If Not pTexture Is Nothing Then pTextureImage = Image.FromFile(AddFullPath(pTexture, MainForm.InstallDir))
         RaiseEvent RobotChanged()
     End Sub
 

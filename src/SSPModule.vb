@@ -221,7 +221,11 @@ Public Class SSPModule
                                 ' Transfer
                                 If CurrBitNo = 8 Then
                                     ' Transfer data
-                                    If Owner.FastGetBit(SspstatLoc, SspstatBF) Then
+                                    If CurrByteNo = 0 And (SSPSR And &HFE) <> (Owner.pDataMem(SspaddLoc).RawValue And &HFE) Then
+                                        ' Another device's address: no ACK, and wait for the
+                                        ' next start
+                                        State = States.Idle
+                                    ElseIf Owner.FastGetBit(SspstatLoc, SspstatBF) Then
                                         ' Overflow
                                         Owner.FastSetBit(SspconLoc, SspconSSPOV, True)
                                     Else
@@ -283,18 +287,20 @@ Public Class SSPModule
                                     SSPSR = SSPSR And &HFF
                                     CurrBitNo += 1
                                 ElseIf CurrBitNo = 8 Then
-                                    ' This is the ACK/NACK bit, trigger a module interrupt either way
-                                    TriggerModuleInterrupt()
-                                    CurrBitNo = 0
-                                    CurrByteNo += 1
-                                End If
-                            ElseIf SCLRise() Then
-                                If CurrBitNo = 8 Then
-                                    ' Release the SDA line
+                                    ' The eighth bit has been clocked: release the SDA line for
+                                    ' the master's ACK
                                     SDAPin.PullDown = 0
                                     ' Set the buffer as empty
                                     Owner.FastSetBit(SspstatLoc, SspstatBF, False)
                                     CurrBitNo += 1
+                                ElseIf CurrBitNo = 9 Then
+                                    ' This is the ACK/NACK bit, trigger a module interrupt either way
+                                    TriggerModuleInterrupt()
+                                    ' After a NACK (SDA high) the master reads no more, so wait for
+                                    ' the next start
+                                    If SDAHigh() Then State = States.Idle
+                                    CurrBitNo = 0
+                                    CurrByteNo += 1
                                 End If
                             End If
 

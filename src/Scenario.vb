@@ -96,10 +96,9 @@ Public Class Scenario
                         'Scenario settings
                         Select Case Keyword
                             Case "world"
-                                ' This assigns the field, not the property. The setter's handler
-                                ' swap and its ScenarioChanged do not run here, and one
-                                ' ScenarioChanged is raised at the end of Load.
-                                pWorld = World.FromFile(Value)
+                                ' Through the property, so the loaded world's changes raise
+                                ' ScenarioChanged.
+                                World = World.FromFile(Value)
                         End Select
                     ElseIf LastHeading = "robot" Then
                         'Robot settings

@@ -18,6 +18,10 @@ Public Class LoadingTests
         ' The button's wire has a pull-up of its own, so the released button's pin reads high.
         Assert.Equal(5.0!, Chip.Pin("PORTB.0").GetVoltage())
         Assert.NotNull(TestRobot.TextureImage)
+        ' Once the LED has drawn on it, a new texture still takes the old one's place.
+        Assert.Equal(60, TestRobot.TextureImage.Width)
+        TestRobot.Texture = "../Worlds/example.png"
+        Assert.Equal(600, TestRobot.TextureImage.Width)
     End Sub
 
     <Fact>

@@ -10,6 +10,11 @@ Public Class MainFormTests
         Dim Example As Robot = Form.CurrentScenario.Robots(0)
         Dim Led As GenericPeripheral = Example.GetPeripheral("led")
         Dim StartY As Single = Example.LocY
+        ' Beside it, a robot like it that drives in reverse from the start
+        Dim Reverse As Robot = Robot.FromFile(Form.CurrentScenario, "Data/reverse.robot")
+        Reverse.LocX = 100
+        Reverse.LocY = StartY
+        Form.CurrentScenario.Robots.Add(Reverse)
 
         ' The button is at (30, 60) on the robot, which stands upright with its centre at (300, 200).
         Dim Scale As Single = Math.Min(Form.worldView.ClientSize.Width / 600, Form.worldView.ClientSize.Height / 400)
@@ -27,6 +32,8 @@ Public Class MainFormTests
         Assert.True(Example.LocY <= StartY - 5)
         Assert.Equal(300.0!, Example.LocX, 3)
         Assert.True(Led.Pin("anode").GetVoltage() > 4)
+        ' Reverse gathers speed as forward does, so both have come as far.
+        Assert.InRange(Reverse.LocY - StartY, StartY - Example.LocY - 0.5!, StartY - Example.LocY + 0.5!)
     End Sub
 
     <Fact>
@@ -47,11 +54,16 @@ Public Class MainFormTests
         Dim FileName As String = IO.Path.Combine(IO.Path.GetTempPath(), "saved.scenario")
         Saved.Save(FileName)
         Dim Loaded As Scenario = Scenario.FromFile(FileName)
+        Dim Changed As Boolean = False
+        AddHandler Loaded.ScenarioChanged, Sub() Changed = True
 
         Assert.Equal(900, Loaded.World.Width)
         Assert.Equal(700, Loaded.World.Height)
         Assert.Equal("Worlds/example.png", Loaded.World.Background)
         Assert.True(Loaded.World.Finite)
+        ' An edit of the loaded world reaches the scenario's listeners.
+        Loaded.World.Finite = False
+        Assert.True(Changed)
         Assert.Equal(1, Loaded.Robots.Count)
         Dim Back As Robot = Loaded.Robots(0)
         Assert.Equal("Robots/example.robot", Back.FileName)

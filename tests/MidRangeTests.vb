@@ -64,6 +64,10 @@ Public Class MidRangeTests
     Public Sub SspSlaveReceivesAddressAndData()
         Dim Chip As GenericPicMCU = RunChip("16F877A", "ssp14.hex", 50)
         Dim Master As New I2CMaster(Chip.Pin("PORTC.4"), Chip.Pin("PORTC.3"), Chip)
+        ' Another device's address is left unanswered.
+        Master.Start()
+        Assert.False(Master.SendByte(&H40))
+        Master.Stop()
         Master.Start()
         Assert.True(Master.SendByte(&H20))
         Assert.True(Master.SendByte(&H5C))
@@ -71,5 +75,13 @@ Public Class MidRangeTests
         Assert.Equal(&H5C, Reg(Chip, &H21))
         ' SSPIF was set for each byte, and the interrupt cleared it.
         Assert.False(Chip.GetBit(&HC, 3))
+        ' A read gets all eight bits, and after its NACK the slave leaves SDA to the master.
+        Master.Stop()
+        Master.Start()
+        Assert.True(Master.SendByte(&H21))
+        Assert.Equal(&H5A, Master.ReadByte(False))
+        Assert.False(Chip.GetBit(&HC, 3))
+        Master.Stop()
+        Assert.True(Chip.Pin("PORTC.4").GetVoltage() > 4)
     End Sub
 End Class

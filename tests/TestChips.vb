@@ -53,6 +53,12 @@ Friend Class I2CMaster
         SetLine(SCL, False)
     End Sub
 
+    Public Sub [Stop]()
+        SetLine(SDA, False)
+        SetLine(SCL, True)
+        SetLine(SDA, True)
+    End Sub
+
     ''' <summary>
     ''' Clocks out eight bits and a ninth clock, and says whether the slave pulled SDA low for it.
     ''' </summary>
@@ -68,5 +74,22 @@ Friend Class I2CMaster
         SetLine(SCL, True)
         SetLine(SCL, False)
         Return Acknowledged
+    End Function
+
+    ''' <summary>
+    ''' Clocks in eight bits from the slave, then acknowledges them or not on the ninth clock.
+    ''' </summary>
+    Public Function ReadByte(ByVal Acknowledge As Boolean) As Integer
+        Dim i As Integer, Value As Integer = 0
+        For i = 7 To 0 Step -1
+            SetLine(SDA, True)
+            SetLine(SCL, True)
+            Value = Value * 2 + If(SDA.GetVoltage() > 4, 1, 0)
+            SetLine(SCL, False)
+        Next
+        SetLine(SDA, Not Acknowledge)
+        SetLine(SCL, True)
+        SetLine(SCL, False)
+        Return Value
     End Function
 End Class
