@@ -108,6 +108,7 @@ Public Class PIC16MCU
           ' pairs with GPIO instead.
           PortName = "PORT" & SFR.Name.Substring(4, 1)
         End If
+        Port = Nothing
         For Each OtherSFR In Info.SFRVars
           If OtherSFR.Name = PortName Then
             'Found a port register
@@ -127,6 +128,7 @@ Public Class PIC16MCU
           ' The reverse of the TRIS lookup: PORTB pairs with TRISB, and GPIO pairs with TRISIO.
           DirName = "TRIS" & SFR.Name.Substring(4, 1)
         End If
+        Direction = Nothing
         For Each OtherSFR In Info.SFRVars
           If OtherSFR.Name = DirName Then
             'Found the port direction register
@@ -803,6 +805,7 @@ Public Class PIC14MCU
         Else
           PortName = "PORT" & SFR.Name.Substring(4, 1)
         End If
+        Port = Nothing
         For Each OtherSFR In Info.SFRVars
           If OtherSFR.Name = PortName Then
             'Found a port register
@@ -821,6 +824,7 @@ Public Class PIC14MCU
         Else
           DirName = "TRIS" & SFR.Name.Substring(4, 1)
         End If
+        Direction = Nothing
         For Each OtherSFR In Info.SFRVars
           If OtherSFR.Name = DirName Then
             'Found the port direction register

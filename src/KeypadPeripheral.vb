@@ -134,14 +134,14 @@ Public Class KeypadPeripheral
             If ID.ToLower.StartsWith("row") Then
                 ' Pin names are one-based: "row1" maps to index 0.
                 Dim Num As Integer = CDbl(ID.Substring(3)) - 1
-                If Num < RowCount Then
+                If Num >= 0 And Num < RowCount Then
                     Return RowPins(Num)
                 Else
                     Return Nothing
                 End If
             ElseIf ID.ToLower.StartsWith("col") Then
                 Dim Num As Integer = CDbl(ID.Substring(3)) - 1
-                If Num < ColumnCount Then
+                If Num >= 0 And Num < ColumnCount Then
                     Return ColumnPins(Num)
                 Else
                     Return Nothing

@@ -60,7 +60,10 @@ Partial Public Class WorldEditor
         Try
             ' A missing or unreadable file keeps the previous preview, and the typed text is still
             ' what World returns.
+            Dim OldPreview As Image = worldPreview.Image
             worldPreview.Image = Image.FromFile(Utils.AddFullPath(fileName.Text, MainForm.InstallDir))
+            ' The replaced preview lets go of its file.
+            If Not OldPreview Is Nothing Then OldPreview.Dispose()
         Catch
         End Try
     End Sub
