@@ -35,7 +35,7 @@ Public Class PIC16MCU
     ' with only what the base constructor made.
     If Info Is Nothing Then Exit Sub
 
-    ReDim Stack(31)  'PIC16s has 31 level deep stack
+    ReDim Stack(MAX_STACK_LEVEL)  'PIC16s has 31 level deep stack
 
     'Get some special file register locations that are needed at runtime
     Call GetSFRLocations()
@@ -296,10 +296,8 @@ Public Class PIC16MCU
     PortValue = pDataMem(Port.Location).RawValue
 
     'Write to the pins
-    Dim Index As Int32, ChipPin As ChipPinInfo, Pin As ConnectionPoint
-    Index = 0
+    Dim ChipPin As ChipPinInfo, Pin As ConnectionPoint
     For Each Pin In Pins
-      Index += 1
       'Is this a GPIO pin? (GPIO pins have to be done differently as they
       'are multiplexed with other devices)
       If Pin.Owner = GenericPicMCU.PinOwners.GPIO Then
@@ -579,9 +577,7 @@ Public Class PIC16MCU
   '' </summary>
   Default Public Overrides Property DataMem(ByVal Location As Integer) As Int32
     Get
-      Dim i As Integer, Temp0 As Integer, Temp As Integer
-
-      Temp0 = -1
+      Dim i As Integer, FSRAddress As Integer, Addr As Integer
 
       'Check if the location is INDF<n>, PREINC<n>, POSTINC<n> or POSTDEC<n>
       For i = 0 To 2
@@ -589,49 +585,49 @@ Public Class PIC16MCU
           ' The FSRnH:FSRnL pair forms a 16-bit address, e.g. FSR0H = 1 and FSR0L = 0x20 give
           ' 0x120. The read recurses through DataMem, so an FSR that points at another indirect
           ' or special register is resolved again.
-          Temp0 = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
-          Return DataMem(Temp0)
+          FSRAddress = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
+          Return DataMem(FSRAddress)
         ElseIf Location = PREINCLoc(i) Then
           'PREINC - Increment and use address
-          Temp0 = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
-          Temp0 += 1
-          If Temp0 > 65535 Then Temp0 = 0
-          pDataMem(FSRHLoc(i)).Value = (Temp0 \ 256)
-          pDataMem(FSRLLoc(i)).Value = Temp0 And 255
+          FSRAddress = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
+          FSRAddress += 1
+          If FSRAddress > 65535 Then FSRAddress = 0
+          pDataMem(FSRHLoc(i)).Value = (FSRAddress \ 256)
+          pDataMem(FSRLLoc(i)).Value = FSRAddress And 255
           ' PREINC stores the incremented FSR first and then reads through it. An FSR of 65535
           ' wraps to 0.
-          Return DataMem(Temp0)
+          Return DataMem(FSRAddress)
         ElseIf Location = POSTINCLoc(i) Then
           'POSTINC - Auto increment and use address
           'Note the bizarre concept of PIC being able to alter the
           'FSR register while executing an instruction that was
           'indexed by it!
-          Temp0 = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
-          Temp = Temp0
-          Temp0 += 1
-          If Temp0 > 65535 Then Temp0 = 0
-          pDataMem(FSRHLoc(i)).Value = (Temp0 \ 256)
-          pDataMem(FSRLLoc(i)).Value = Temp0 And 255
+          FSRAddress = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
+          Addr = FSRAddress
+          FSRAddress += 1
+          If FSRAddress > 65535 Then FSRAddress = 0
+          pDataMem(FSRHLoc(i)).Value = (FSRAddress \ 256)
+          pDataMem(FSRLLoc(i)).Value = FSRAddress And 255
           ' POSTINC hands back the address the FSR held before the increment, while the FSR pair
           ' is already left one higher. For example, FSR0 = 0x0120 reads 0x0120 and leaves FSR0
           ' at 0x0121.
-          Return DataMem(Temp)
+          Return DataMem(Addr)
         ElseIf Location = POSTDECLoc(i) Then
           'POSTDEC - Auto decrement use address
-          Temp0 = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
-          Temp = Temp0
-          Temp0 -= 1
-          If Temp0 < 0 Then Temp0 = 65535
-          pDataMem(FSRHLoc(i)).Value = (Temp0 \ 256)
-          pDataMem(FSRLLoc(i)).Value = Temp0 And 255
+          FSRAddress = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
+          Addr = FSRAddress
+          FSRAddress -= 1
+          If FSRAddress < 0 Then FSRAddress = 65535
+          pDataMem(FSRHLoc(i)).Value = (FSRAddress \ 256)
+          pDataMem(FSRLLoc(i)).Value = FSRAddress And 255
           ' POSTDEC works the same way downwards, and an FSR of 0 wraps round to 65535 rather
           ' than going negative.
-          Return DataMem(Temp)
+          Return DataMem(Addr)
         ElseIf Location = PLUSWLoc(i) Then
           'PLUSW - FSR plus the signed W, the FSR left as it is
-          Temp0 = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
-          Temp = (Temp0 + W - (W And 128) * 2) And 65535
-          Return DataMem(Temp)
+          FSRAddress = pDataMem(FSRHLoc(i)).Value * 256 + pDataMem(FSRLLoc(i)).Value
+          Addr = (FSRAddress + W - (W And 128) * 2) And 65535
+          Return DataMem(Addr)
         End If
       Next
 

@@ -52,16 +52,15 @@ Public MustInherit Class GenericPicMCU
     Protected instCycleTime As Single = 1
 
     ''' <summary>
-    ''' The name match ignores case. When no pin matches, retVal is never assigned and Nothing is
-    ''' returned.
+    ''' The name match ignores case. When no pin matches, Nothing is returned.
     ''' </summary>
     Default Public Overrides ReadOnly Property Pin(ByVal ID As String) As ConnectionPoint
         Get
-            Dim oneP, retVal As ConnectionPoint
+            Dim oneP As ConnectionPoint
             For Each oneP In Pins
                 If oneP.Name.ToLower = ID.ToLower Then Return oneP
             Next
-            Return retVal
+            Return Nothing
         End Get
     End Property
 
