@@ -84,38 +84,38 @@ Public Class LEDPeripheral
     ''' </summary>
     Overrides Sub Paint(ByVal g As Graphics, ByVal robotMMPerPixel As Single)
         ' Calculate screen coordinates for main LED & glow
-        Dim locxi As Integer = CInt(LocX / robotMMPerPixel)
-        Dim locyi As Integer = CInt(LocY / robotMMPerPixel)
-        Dim ke As Integer = CInt(LEDSize / robotMMPerPixel)
-        Dim kg As Integer = CInt(GlowSize / robotMMPerPixel)
+        Dim CentreX As Integer = CInt(LocX / robotMMPerPixel)
+        Dim CentreY As Integer = CInt(LocY / robotMMPerPixel)
+        Dim LEDPixels As Integer = CInt(LEDSize / robotMMPerPixel)
+        Dim GlowPixels As Integer = CInt(GlowSize / robotMMPerPixel)
         ' Sizes are in millimetres and are scaled to pixels, then each circle is centred on
-        ' the location. For example, GlowSize 20 at 0.5 mm per pixel gives kg 40 and kGhg 20,
-        ' with the inner glow's corner 10 pixels up and left of centre.
-        Dim kGhg As Integer = CInt(GlowSize / 2 / robotMMPerPixel)
-        Dim kexl As Integer = CInt(locxi - ke / 2)
-        Dim keyl As Integer = CInt(locyi - ke / 2)
-        Dim kgxl As Integer = CInt(locxi - kg / 2)
-        Dim kgyl As Integer = CInt(locyi - kg / 2)
-        Dim kHGxl As Integer = CInt(locxi - kg / 4)
-        Dim kHGyl As Integer = CInt(locyi - kg / 4)
+        ' the location. For example, GlowSize 20 at 0.5 mm per pixel gives GlowPixels 40 and
+        ' HalfGlowPixels 20, with the inner glow's corner 10 pixels up and left of centre.
+        Dim HalfGlowPixels As Integer = CInt(GlowSize / 2 / robotMMPerPixel)
+        Dim LEDLeft As Integer = CInt(CentreX - LEDPixels / 2)
+        Dim LEDTop As Integer = CInt(CentreY - LEDPixels / 2)
+        Dim GlowLeft As Integer = CInt(CentreX - GlowPixels / 2)
+        Dim GlowTop As Integer = CInt(CentreY - GlowPixels / 2)
+        Dim HalfGlowLeft As Integer = CInt(CentreX - GlowPixels / 4)
+        Dim HalfGlowTop As Integer = CInt(CentreY - GlowPixels / 4)
         Try
             ' Draw shapes using the paint library
             If Anode.GetVoltage > 4 Then
-                g.FillEllipse(halfGlowBrush, kHGxl, kHGyl, kGhg, kGhg)
-                g.FillEllipse(glowBrush, kgxl, kgyl, kg, kg)
-                g.FillEllipse(mainBrushOn, kexl, keyl, ke, ke)
+                g.FillEllipse(halfGlowBrush, HalfGlowLeft, HalfGlowTop, HalfGlowPixels, HalfGlowPixels)
+                g.FillEllipse(glowBrush, GlowLeft, GlowTop, GlowPixels, GlowPixels)
+                g.FillEllipse(mainBrushOn, LEDLeft, LEDTop, LEDPixels, LEDPixels)
                 LastDrawnState = Drawn.Light
             Else
-                g.FillEllipse(mainBrushOff, kexl, keyl, ke, ke)
+                g.FillEllipse(mainBrushOff, LEDLeft, LEDTop, LEDPixels, LEDPixels)
                 LastDrawnState = Drawn.Dark
             End If
         Catch
-            mainBrushOn = New SolidBrush(colourOn)
-            mainBrushOff = New SolidBrush(colourOff)
+            mainBrushOn = New SolidBrush(ColourOn)
+            mainBrushOff = New SolidBrush(ColourOff)
             ' The outer glow gets half of GlowAlpha and the inner half-size glow gets all of
             ' it. They are drawn inner first, then outer, then the LED body.
-            glowBrush = New SolidBrush(Color.FromArgb(CInt(GlowAlpha / 2), colourOn))
-            halfGlowBrush = New SolidBrush(Color.FromArgb(GlowAlpha, colourOn))
+            glowBrush = New SolidBrush(Color.FromArgb(CInt(GlowAlpha / 2), ColourOn))
+            halfGlowBrush = New SolidBrush(Color.FromArgb(GlowAlpha, ColourOn))
         End Try
     End Sub
 
