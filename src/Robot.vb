@@ -272,7 +272,7 @@ Public Class Robot
 
         Dim ThisConnection As Connection
         Dim ThisPeripheral As GenericPeripheral
-        Dim ThisProcessorType As String, ThisProcessor As GenericMCU
+        Dim ThisPartType As String, ThisProcessor As GenericMCU
 
         Do While objStreamReader.Peek() <> -1
             'Read each line from the file
@@ -288,24 +288,24 @@ Public Class Robot
                     If LastHeading.StartsWith("mcu") Then
                         ' "[mcu = 16f877]" gives "16f877". Without an "=" the whole heading is
                         ' used.
-                        ThisProcessorType = LastHeading.Substring(LastHeading.IndexOf("=") + 1).Trim
+                        ThisPartType = LastHeading.Substring(LastHeading.IndexOf("=") + 1).Trim
                         'New mcu
-                        ThisProcessor = MCUFactory.GetMCU(ThisProcessorType)
+                        ThisProcessor = MCUFactory.GetMCU(ThisPartType)
 
                         ' An unknown type is reported and skipped. ThisProcessor is then Nothing,
                         ' so that section's settings are ignored.
                         If ThisProcessor Is Nothing Then
-                            MessageBox.Show("Could not create a " & ThisProcessorType & " CPU", "Great Cow Simulator", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                            MessageBox.Show("Could not create a " & ThisPartType & " CPU", "Great Cow Simulator", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         Else
                             Processors.Add(ThisProcessor)
                         End If
                     ElseIf LastHeading.StartsWith("device") Then
-                        ThisProcessorType = LastHeading.Substring(LastHeading.IndexOf("=") + 1).Trim
+                        ThisPartType = LastHeading.Substring(LastHeading.IndexOf("=") + 1).Trim
                         'New device
-                        ThisPeripheral = PeripheralFactory.GetPeripheral(ThisProcessorType, Me)
+                        ThisPeripheral = PeripheralFactory.GetPeripheral(ThisPartType, Me)
 
                         If ThisPeripheral Is Nothing Then
-                            MessageBox.Show("Could not create a " & ThisProcessorType & " device", "Great Cow Simulator", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                            MessageBox.Show("Could not create a " & ThisPartType & " device", "Great Cow Simulator", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         Else
                             Peripherals.Add(ThisPeripheral)
                         End If
@@ -383,29 +383,29 @@ Public Class Robot
         objStreamReader.Close()
 
         Dim currentConnection As Connection, tempPoint As String, ThisPoint As ConnectionPoint
-        Dim ThisPointID, ThisPeriphType As String
+        Dim ThisPointID, ThisPinName As String
         For Each currentConnection In Connections
             For Each tempPoint In currentConnection.tempPoints
                 ThisPoint = Nothing
                 ThisPointID = tempPoint.Trim.ToLower
-                ThisPeriphType = ""
+                ThisPinName = ""
                 ' "Mcu1, RB0" splits into "mcu1" and pin "rb0". Without a comma the pin name is
                 ' empty.
                 If ThisPointID.IndexOf(",") <> -1 Then
-                    ThisPeriphType = ThisPointID.Substring(ThisPointID.IndexOf(",") + 1).Trim
+                    ThisPinName = ThisPointID.Substring(ThisPointID.IndexOf(",") + 1).Trim
                     ThisPointID = ThisPointID.Substring(0, ThisPointID.IndexOf(",")).Trim
                 End If
                 ' Processors are searched before peripherals, so an ID used by both resolves to
                 ' the processor.
                 For Each ThisProcessor In Processors
                     If ThisProcessor.ID = ThisPointID Then
-                        ThisPoint = ThisProcessor.Pin(ThisPeriphType)
+                        ThisPoint = ThisProcessor.Pin(ThisPinName)
                         GoTo PartFound
                     End If
                 Next
                 For Each ThisPeripheral In Peripherals
                     If ThisPeripheral.ID = ThisPointID Then
-                        ThisPoint = ThisPeripheral.Pin(ThisPeriphType)
+                        ThisPoint = ThisPeripheral.Pin(ThisPinName)
                         GoTo PartFound
                     End If
                 Next
@@ -415,7 +415,7 @@ PartFound:
                 If Not ThisPoint Is Nothing Then
                     currentConnection.AddPoint(ThisPoint)
                 Else
-                    MessageBox.Show("Failed to attach connection point " & ThisPeriphType & " of " & ThisPointID, "Great Cow Simulator", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    MessageBox.Show("Failed to attach connection point " & ThisPinName & " of " & ThisPointID, "Great Cow Simulator", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 End If
             Next
         Next
