@@ -239,11 +239,10 @@ Public Class SSPModule
                                         SDAPin.PullDown = 1
                                     End If
                                 ElseIf CurrBitNo = 9 Then
-                                    ' This is the address check bit, set SDA as 0 to mean ACK
+                                    ' The ACK clock has ended, so let go of SDA
                                     SDAPin.PullDown = 0
-                                    ' A VB True negates to 1, so this tests that SSPOV is clear.
                                     ' No interrupt is raised for an overflowed byte.
-                                    If -Owner.FastGetBit(SspconLoc, SspconSSPOV) = 0 Then
+                                    If Not Owner.FastGetBit(SspconLoc, SspconSSPOV) Then
                                         TriggerModuleInterrupt()
                                     End If
                                     ' Bit 0 of the address byte is the R/W flag. A value of 1
