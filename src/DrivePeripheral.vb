@@ -19,8 +19,6 @@ Public Class DrivePeripheral
 
     Private LastTimeRun As Long = 0
 
-    Private debugMsg As String = ""
-
     Public Overrides Sub ReadAttribute(ByVal NameIn As String, ByVal Value As String)
         If ReadGenAttribute(NameIn, Value) Then Exit Sub
         Select Case NameIn.Trim.ToLower
@@ -44,24 +42,24 @@ Public Class DrivePeripheral
             Exit Sub
         End If
         Dim TimeDiff As Integer = CInt(MainForm.GetSimTime() - LastTimeRun)
-        Dim LoF As Integer = LF.GetVoltage()
-        Dim RoF As Integer = RF.GetVoltage()
-        Dim LoR As Integer = LR.GetVoltage()
-        Dim RoR As Integer = RR.GetVoltage()
+        Dim LFVoltage As Integer = LF.GetVoltage()
+        Dim RFVoltage As Integer = RF.GetVoltage()
+        Dim LRVoltage As Integer = LR.GetVoltage()
+        Dim RRVoltage As Integer = RR.GetVoltage()
         Dim OldLeft As Single = LeftSpeed
         Dim OldRight As Single = RightSpeed
         ' Acceleration fades as speed nears MaxSpeed in the driven direction: with Accel 100,
         ' MaxSpeed 200 and speed 100, it is 50 per 1000 time units forward. Reverse mirrors it.
-        Dim LDir As Single = (1 - LeftSpeed / MaxSpeed) * Accel
-        Dim RDir As Single = (1 - RightSpeed / MaxSpeed) * Accel
+        Dim LeftForwardAccel As Single = (1 - LeftSpeed / MaxSpeed) * Accel
+        Dim RightForwardAccel As Single = (1 - RightSpeed / MaxSpeed) * Accel
         ' Both inputs at 4 or more, or both below, count as neither direction, so the wheel
         ' decelerates.
-        If LoF >= 4 And LoR < 4 Then 'Then and not else so one wheel can
+        If LFVoltage >= 4 And LRVoltage < 4 Then 'Then and not else so one wheel can
             If LeftSpeed < MaxSpeed Then 'be fast go forward and one reverse
-                LeftSpeed += LDir * (TimeDiff / 1000)
+                LeftSpeed += LeftForwardAccel * (TimeDiff / 1000)
                 If LeftSpeed > MaxSpeed Then LeftSpeed = MaxSpeed
             End If
-        ElseIf LoF < 4 And LoR >= 4 Then
+        ElseIf LFVoltage < 4 And LRVoltage >= 4 Then
             If LeftSpeed > -MaxSpeed Then
                 LeftSpeed -= (1 + LeftSpeed / MaxSpeed) * Accel * (TimeDiff / 1000)
                 If LeftSpeed < -MaxSpeed Then LeftSpeed = -MaxSpeed
@@ -75,12 +73,12 @@ Public Class DrivePeripheral
                 If LeftSpeed > 0 Then LeftSpeed = 0
             End If
         End If
-        If RoF >= 4 And RoR < 4 Then
+        If RFVoltage >= 4 And RRVoltage < 4 Then
             If RightSpeed < MaxSpeed Then
-                RightSpeed += RDir * (TimeDiff / 1000)
+                RightSpeed += RightForwardAccel * (TimeDiff / 1000)
                 If RightSpeed > MaxSpeed Then RightSpeed = MaxSpeed
             End If
-        ElseIf RoF < 4 And RoR >= 4 Then
+        ElseIf RFVoltage < 4 And RRVoltage >= 4 Then
             If RightSpeed > -MaxSpeed Then
                 RightSpeed -= (1 + RightSpeed / MaxSpeed) * Accel * (TimeDiff / 1000)
                 If RightSpeed < -MaxSpeed Then RightSpeed = -MaxSpeed
